@@ -419,7 +419,7 @@ Public Class clsAcupoint
     End Function
 
     Public Function RefreshAcupMethod(Optional ByVal sWhere As String = "") As DataTable
-        db = New DLL_Connection.clsDB(clsSQL.RefreshAcupMethod(""))
+        db = New DLL_Connection.clsDB(clsSQL.RefreshAcupMethod(sWhere))
         Return db.DataTable
     End Function
 
