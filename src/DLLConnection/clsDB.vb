@@ -16,7 +16,9 @@ Public Class clsDB
     ''' database of the connection string named tcma.
     ''' </summary>
     Public Sub New(ByVal pSQL As Object)
-        DataTable = New DataTable
+        ' Named as a data adapter names a data set's first table: a DataView can only be set to a
+        ' named table (clsAcupoint.UpdateAcupList does so with copies of these tables).
+        DataTable = New DataTable("Table")
         Using conn As MySqlConnection = Connect("tcma"), da As New MySqlDataAdapter(GetCommand(pSQL, conn))
             da.Fill(DataTable)
         End Using
