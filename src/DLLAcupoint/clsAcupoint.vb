@@ -445,9 +445,11 @@ Public Class clsAcupoint
     End Function
 
     Public Sub ASP_IMAGE(ByVal durl As String, ByVal surl As String, ByVal w As Integer, ByVal h As Integer)
+        Dim myImage As System.Drawing.Image = Nothing
+        Dim newImage As Bitmap = Nothing
+        Dim gr As Graphics = Nothing
         Try
 
-            Dim myImage As System.Drawing.Image
             Dim intOldWidth As Integer
             Dim intOldHeight As Integer
 
@@ -474,8 +476,8 @@ Public Class clsAcupoint
                 End If
             End If
 
-            Dim newImage As Bitmap = New System.Drawing.Bitmap(w, h)
-            Dim gr As Graphics = Graphics.FromImage(newImage)
+            newImage = New System.Drawing.Bitmap(w, h)
+            gr = Graphics.FromImage(newImage)
 
             gr.CompositingQuality = CompositingQuality.HighQuality
             gr.SmoothingMode = SmoothingMode.HighQuality
@@ -489,12 +491,15 @@ Public Class clsAcupoint
 
             'Save the new image as a JPEG file.
             newImage.Save(surl, System.Drawing.Imaging.ImageFormat.Jpeg)
-            newImage.Dispose()
-            gr.Dispose()
         Catch ex As Exception
             ' Any failure, such as an unreadable source or an unwritable target, is only logged.
             ' No file is written and the caller gets no signal.
             EL.errLog(ex, "")
+        Finally
+            ' Released on failure too, so an early failure leaves the source file unlocked.
+            If gr IsNot Nothing Then gr.Dispose()
+            If newImage IsNot Nothing Then newImage.Dispose()
+            If myImage IsNot Nothing Then myImage.Dispose()
         End Try
     End Sub
 
