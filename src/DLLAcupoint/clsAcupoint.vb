@@ -40,13 +40,10 @@ Public Class clsAcupoint
 
     Public Sub AddAcupDetailColumns(ByVal pdgAcup_detail As DataGridView, Optional ByVal psDBType As String = "0")
 
-        Dim sMethodList() As String = Nothing
-        Dim sPositionList() As String = Nothing
-
         ' Both lists index their name column by msLang. This throws before the Select below unless
         ' msLang is tc, sc or en.
-        sMethodList = GetMethodList()
-        sPositionList = GetPositionList()
+        Dim sMethodList() As String = GetMethodList()
+        Dim sPositionList() As String = GetPositionList()
 
         ' All three language copies of each name column are always added. Only the current
         ' language's copy is visible, and it comes first among the three. Any unknown language
@@ -127,34 +124,33 @@ Public Class clsAcupoint
     Private Function GetMethodList() As String()
         ' The copy means the blank row inserted here never reaches the table returned by
         ' RefreshAcupMethod.
-        Dim sList As DataTable = RefreshAcupMethod("").Copy
-        Dim newRow As DataRow = sList.NewRow()
+        Dim dtMethod As DataTable = RefreshAcupMethod("").Copy
+        Dim newRow As DataRow = dtMethod.NewRow()
         newRow("acupMethod_name_tc") = ""
         newRow("acupMethod_name_sc") = ""
         newRow("acupMethod_name_en") = ""
         ' The empty row at index 0 gives the dropdown a blank choice. With five methods, the array
         ' holds six entries and "" comes first.
-        sList.Rows.InsertAt(newRow, 0)
-        Dim MethodList(sList.Rows.Count - 1) As String
-        For iLoop As Integer = 0 To sList.Rows.Count - 1
-            MethodList(iLoop) = sList.Rows(iLoop)("acupMethod_name_" & msLang)
+        dtMethod.Rows.InsertAt(newRow, 0)
+        Dim sMethodList(dtMethod.Rows.Count - 1) As String
+        For iLoop As Integer = 0 To dtMethod.Rows.Count - 1
+            sMethodList(iLoop) = dtMethod.Rows(iLoop)("acupMethod_name_" & msLang)
         Next
-        Return MethodList
+        Return sMethodList
     End Function
 
     Private Function GetPositionList() As String()
-        Dim sList As DataTable = RefreshAcupPosition.Copy
-        Dim newRow As DataRow = sList.NewRow()
+        Dim dtPosition As DataTable = RefreshAcupPosition.Copy
+        Dim newRow As DataRow = dtPosition.NewRow()
         newRow("acupPos_name_tc") = ""
         newRow("acupPos_name_sc") = ""
         newRow("acupPos_name_en") = ""
-        sList.Rows.InsertAt(newRow, 0)
-        ' This array holds position names despite its name. It gets the same leading blank entry.
-        Dim MethodList(sList.Rows.Count - 1) As String
-        For iLoop As Integer = 0 To sList.Rows.Count - 1
-            MethodList(iLoop) = sList.Rows(iLoop)("acupPos_name_" & msLang)
+        dtPosition.Rows.InsertAt(newRow, 0)
+        Dim sPositionList(dtPosition.Rows.Count - 1) As String
+        For iLoop As Integer = 0 To dtPosition.Rows.Count - 1
+            sPositionList(iLoop) = dtPosition.Rows(iLoop)("acupPos_name_" & msLang)
         Next
-        Return MethodList
+        Return sPositionList
     End Function
 
 
